@@ -5,10 +5,18 @@ Imports UTS_Core.UTSModule.DbTableModel.Manage
 Imports Xunit
 
 ''' <summary>
-''' Runs against the MariaDB server that setup.sh starts; each test registers under an alias of its own.
+''' Runs against the MariaDB server that setup.sh starts; each test registers under an alias of its own
+''' and gives the stored service id back afterwards.
 ''' </summary>
 Public Class ServiceRegisterTests
+    Implements IDisposable
+
     Private ReadOnly _alias As String = Guid.NewGuid().ToString("N")
+    Private ReadOnly _storedIndex As String = UtsRegistry.DataServiceIndex
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        UtsRegistry.DataServiceIndex = _storedIndex
+    End Sub
 
     Private Function RowIds() As List(Of Integer)
         Dim ids As New List(Of Integer)
