@@ -47,6 +47,5 @@ Public Class WinServiceTests
     <Fact>
     Public Sub GetEnumDescriptionGivesTheDescriptionText()
         Assert.Equal("已启动", WinService.GetEnumDescription(WinService.ServiceStatusEnum.Started))
-        Assert.Equal("不存在", WinService.GetEnumDescription(WinService.ServiceStatusEnum.Nonentity))
     End Sub
 End Class

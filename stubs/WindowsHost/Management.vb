@@ -79,7 +79,7 @@ Namespace Global.System.Management
             Get
                 Return _properties(propertyName)
             End Get
-            Set(value As Object)
+            Friend Set(value As Object)
                 _properties(propertyName) = value
             End Set
         End Property
