@@ -45,15 +45,16 @@ Namespace Global.System.Management
                 Dim parts = line.Split({":"c}, 2)
                 If parts.Length = 2 Then info(parts(0).Trim()) = parts(1).Trim()
             Next
+            Dim field = Function(name As String) If(info.ContainsKey(name), info(name), "")
             Dim flagBits = "fpu vme de pse tsc msr pae mce cx8 apic - sep mtrr pge mca cmov pat pse36 pn clflush - dts acpi mmx fxsr sse sse2 ss ht tm ia64 pbe".Split(" "c)
-            Dim flags = If(info.ContainsKey("flags"), info("flags").Split(" "c), {})
+            Dim flags = field("flags").Split(" "c)
             Dim edx As UInteger = 0
             For bit = 0 To 31
                 If flags.Contains(flagBits(bit)) Then edx = edx Or (1UI << bit)
             Next
-            Dim family = CUInt(Val(If(info.ContainsKey("cpu family"), info("cpu family"), "0")))
-            Dim model = CUInt(Val(If(info.ContainsKey("model"), info("model"), "0")))
-            Dim stepping = CUInt(Val(If(info.ContainsKey("stepping"), info("stepping"), "0")))
+            Dim family = CUInt(Val(field("cpu family")))
+            Dim model = CUInt(Val(field("model")))
+            Dim stepping = CUInt(Val(field("stepping")))
             Dim eax As UInteger = stepping Or ((model And &HFUI) << 4) Or (Math.Min(family, 15UI) << 8) Or ((model >> 4) << 16) Or ((Math.Max(family, 15UI) - 15UI) << 20)
             Dim mo As New ManagementObject
             mo("ProcessorId") = edx.ToString("X8") & eax.ToString("X8")
