@@ -66,12 +66,12 @@ Public Class ServiceRegister
     End Function
 
     Public Sub RegisterService(Optional AlisaName As String = "")
-        ' The alias becomes part of the lookup key. Each call appends again, so a second call on
-        ' the same instance searches for a different CPU id.
-        _cpuId = _cpuId & "-" & AlisaName
+        ' The alias becomes part of the lookup key. It is added to the processor id on each call,
+        ' so a second call on the same instance searches for the same CPU id.
+        Dim cpuIdWithAlias As String = _cpuId & "-" & AlisaName
 
-        ' The same values serve both insert and update, so a refresh also rewrites
-        ' FirstRegisterTime.
+        ' The same values serve both insert and update; FirstRegisterTime is added for the insert
+        ' alone, so a refresh keeps it.
         Dim values As New Dictionary(Of String, String) From {
             {$"{DataServiceListTable.ColNames.LicenseID}", Me.LicenseID},
             {$"{DataServiceListTable.ColNames.VendorName}", Me.VendorName},
@@ -81,12 +81,11 @@ Public Class ServiceRegister
             {$"{DataServiceListTable.ColNames.OSVersion}", My.Computer.Info.OSFullName},
             {$"{DataServiceListTable.ColNames.TerminalAlias}", Me.TerminalAlias},
             {$"{DataServiceListTable.ColNames.MAC}", _mac},
-            {$"{DataServiceListTable.ColNames.CPUID}", _cpuId},
+            {$"{DataServiceListTable.ColNames.CPUID}", cpuIdWithAlias},
             {$"{DataServiceListTable.ColNames.DsVersion}", Me.DsVersion},
             {$"{DataServiceListTable.ColNames.USVersion}", Me.UsVersion},
             {$"{DataServiceListTable.ColNames.GroupName}", Me.Group},
             {$"{DataServiceListTable.ColNames.Roles}", Me.Roles},
-            {$"{DataServiceListTable.ColNames.FirstRegisterTime}", Now.ToString("yyyy-MM-dd HH:mm:ss")},
             {$"{DataServiceListTable.ColNames.LastAuthenedTime}", Now.ToString("yyyy-MM-dd HH:mm:ss")}
         }
 
@@ -94,7 +93,7 @@ Public Class ServiceRegister
         Dim tableName = DataServiceListTable.TableName
         Dim selectColName As String = $"{DataServiceListTable.ColNames.ServiceID}"
         ' Backslashes and single quotes are doubled so the id fits inside the quoted literal.
-        Dim whereColName As String = $"`{DataServiceListTable.ColNames.CPUID}` = '{_cpuId.Replace("\", "\\").Replace("'", "''")}'"
+        Dim whereColName As String = $"`{DataServiceListTable.ColNames.CPUID}` = '{cpuIdWithAlias.Replace("\", "\\").Replace("'", "''")}'"
 
         Using dbExecutor = New UTS_Core.Database.DbExecutor(UTS_Core.UTSModule.UtsDb.RemoteDbType, UTS_Core.UTSModule.UtsDb.RemoteConnString)
             dbExecutor.Open()
@@ -103,7 +102,7 @@ Public Class ServiceRegister
                 Try
                     _serviceID = CInt(dbExecutor.ExecuteScalar(dbExecutor.CmdHelper.DbSearch(UTS_Core.UTSModule.UtsDb.RemotePublicDb, selectColName, tableName, whereColName)))
                 Catch ex As Exception
-                    Throw New Exception($"Don't Find  Mac:{_mac} Register.")
+                    Throw New Exception($"Search Service ID Error:{ex.Message}")
                 End Try
                 ' A result of 0 or less means there is no row for this CPU id. The insert branch
                 ' reads the new id back through the CPU id filter, which is still held in
@@ -112,6 +111,7 @@ Public Class ServiceRegister
                     whereColName = $"`{DataServiceListTable.ColNames.ServiceID}` = {_serviceID}"
                     dbExecutor.ExecuteNonQuery(dbExecutor.CmdHelper.DbUpdate(UTS_Core.UTSModule.UtsDb.RemotePublicDb, tableName, values, whereColName))
                 Else '第一次注册 /服务器Id删除
+                    values.Add($"{DataServiceListTable.ColNames.FirstRegisterTime}", Now.ToString("yyyy-MM-dd HH:mm:ss"))
                     dbExecutor.ExecuteNonQuery(dbExecutor.CmdHelper.DbInsert(UTS_Core.UTSModule.UtsDb.RemotePublicDb, tableName, values))
                     _serviceID = CInt(dbExecutor.ExecuteScalar(dbExecutor.CmdHelper.DbSearch(UTS_Core.UTSModule.UtsDb.RemotePublicDb, selectColName, tableName, whereColName)))
                 End If
@@ -145,31 +145,36 @@ Public Class ServiceRegister
     End Sub
 
     Private Sub InitMacAndLocalIP()
-        Dim wmic As New ManagementObjectSearcher("select * from win32_NetworkAdapterConfiguration")
-        Dim Moc As ManagementObjectCollection = wmic.Get()
-        For Each mo As ManagementObject In Moc
-            '至此得到的并不是真正的活动连接
-            If CBool(mo("IPEnabled")) Then
-                _mac = mo("MACAddress").ToString().ToUpper()
-                Dim strIp As String() = CType(mo("IpAddress"), String())
+        Using wmic As New ManagementObjectSearcher("select * from win32_NetworkAdapterConfiguration"), Moc As ManagementObjectCollection = wmic.Get()
+            For Each mo As ManagementObject In Moc
+                Using mo
+                    '至此得到的并不是真正的活动连接
+                    If CBool(mo("IPEnabled")) Then
+                        _mac = mo("MACAddress").ToString().ToUpper()
+                        Dim strIp As String() = CType(mo("IpAddress"), String())
 
-                ' Only the first address of that adapter is kept.
-                _privateIP = strIp(0)
+                        ' Only the first address of that adapter is kept.
+                        _privateIP = strIp(0)
 
-                Exit For
-            End If
-        Next
+                        Exit For
+                    End If
+                End Using
+            Next
+        End Using
     End Sub
 
 
     Private Function GetProcessorId() As String
-        Dim mc2 As New ManagementObjectSearcher("SELECT * FROM Win32_Processor")
         Dim strCpuid As String = ""
-        For Each mo As ManagementObject In mc2.Get()
-            ' Only the first processor is read.
-            strCpuid = CStr(mo("ProcessorId")).ToUpper()
-            Exit For
-        Next
+        Using mc2 As New ManagementObjectSearcher("SELECT * FROM Win32_Processor"), moc As ManagementObjectCollection = mc2.Get()
+            For Each mo As ManagementObject In moc
+                Using mo
+                    ' Only the first processor is read.
+                    strCpuid = CStr(mo("ProcessorId")).ToUpper()
+                    Exit For
+                End Using
+            Next
+        End Using
         Return strCpuid
     End Function
 

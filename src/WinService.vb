@@ -75,18 +75,19 @@ Public Class WinService
             If ServicesExists(serviceName) Then
                 returnValue = ServiceStatusEnum.Exists
                 Try
-                    Dim sc As New ServiceController(serviceName)
-                    ' ContinuePending counts as starting and PausePending as stopping. Paused and
-                    ' every other state fall through to Stopped.
-                    If sc.Status = ServiceControllerStatus.Running Then
-                        returnValue = ServiceStatusEnum.Started
-                    ElseIf (sc.Status = ServiceControllerStatus.StartPending) OrElse (sc.Status = ServiceControllerStatus.ContinuePending) Then
-                        returnValue = ServiceStatusEnum.StartPending
-                    ElseIf (sc.Status = ServiceControllerStatus.StopPending) OrElse (sc.Status = ServiceControllerStatus.PausePending) Then
-                        returnValue = ServiceStatusEnum.StopPending
-                    Else
-                        returnValue = ServiceStatusEnum.Stopped
-                    End If
+                    Using sc As New ServiceController(serviceName)
+                        ' ContinuePending counts as starting and PausePending as stopping. Paused and
+                        ' every other state fall through to Stopped.
+                        If sc.Status = ServiceControllerStatus.Running Then
+                            returnValue = ServiceStatusEnum.Started
+                        ElseIf (sc.Status = ServiceControllerStatus.StartPending) OrElse (sc.Status = ServiceControllerStatus.ContinuePending) Then
+                            returnValue = ServiceStatusEnum.StartPending
+                        ElseIf (sc.Status = ServiceControllerStatus.StopPending) OrElse (sc.Status = ServiceControllerStatus.PausePending) Then
+                            returnValue = ServiceStatusEnum.StopPending
+                        Else
+                            returnValue = ServiceStatusEnum.Stopped
+                        End If
+                    End Using
                 Catch ex As Exception
                     Console.WriteLine(String.Format("ServicesStatus Error:{0}", ex.Message))
                 End Try
@@ -106,8 +107,9 @@ Public Class WinService
     ''' afterwards. Install fills savedState, and Commit receives the same dictionary.
     ''' </summary>
     Public Shared Function InstallService(ByVal filePath As String, ByVal savedState As IDictionary) As Boolean
+        Dim domain As AppDomain = Nothing
         Try
-            Dim domain As AppDomain = AppDomain.CreateDomain("MyDomain")
+            domain = AppDomain.CreateDomain("MyDomain")
             Dim assemblyName As String = GetType(AssemblyInstaller).Assembly.FullName
             Dim typeName As String = GetType(AssemblyInstaller).FullName
             Using installer As AssemblyInstaller = CType(domain.CreateInstanceAndUnwrap(assemblyName, typeName), AssemblyInstaller)
@@ -123,6 +125,7 @@ Public Class WinService
 
         Catch ex As Exception
             Console.WriteLine(String.Format("InstallService Error:{0}", ex.Message))
+            If domain IsNot Nothing Then AppDomain.Unload(domain)
             Return False
         End Try
 
@@ -134,8 +137,9 @@ Public Class WinService
     ''' installation.
     ''' </summary>
     Public Shared Function UnInstallService(ByVal filePath As String, ByVal savedState As IDictionary) As Boolean
+        Dim domain As AppDomain = Nothing
         Try
-            Dim domain As AppDomain = AppDomain.CreateDomain("MyDomain")
+            domain = AppDomain.CreateDomain("MyDomain")
             Dim assemblyName As String = GetType(AssemblyInstaller).Assembly.FullName
             Dim typeName As String = GetType(AssemblyInstaller).FullName
             Using installer As AssemblyInstaller = CType(domain.CreateInstanceAndUnwrap(assemblyName, typeName), AssemblyInstaller)
@@ -149,6 +153,7 @@ Public Class WinService
             GC.Collect()
         Catch ex As Exception
             Console.WriteLine(String.Format("UnInstallService Error:{0}", ex.Message))
+            If domain IsNot Nothing Then AppDomain.Unload(domain)
             Return False
         End Try
 

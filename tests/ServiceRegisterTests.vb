@@ -34,7 +34,7 @@ Public Class ServiceRegisterTests
     End Function
 
     <Fact>
-    Public Sub FirstRegistrationInsertsAndStoresIdThenANewInstanceRefreshesThatRow()
+    Public Sub FirstRegistrationInsertsAndStoresIdThenANewInstanceRefreshesThatRowKeepingItsFirstTime()
         UtsRegistry.DataServiceIndex = "-1"
 
         Dim first As New ServiceRegister With {.TerminalAlias = "first"}
@@ -44,7 +44,17 @@ Public Class ServiceRegisterTests
         Assert.Equal(ids(0).ToString(), UtsRegistry.DataServiceIndex)
 
         Dim second As New ServiceRegister With {.TerminalAlias = "second"}
-        second.RegisterService(_alias)
+        Using connection As New MySqlConnection(UtsDb.RemoteConnString)
+            connection.Open()
+            Dim table = $"`{UtsDb.RemotePublicDb}`.`{DataServiceListTable.TableName}`"
+            Dim backdate As New MySqlCommand($"UPDATE {table} SET FirstRegisterTime = '2020-01-02 03:04:05' WHERE ServiceID = @id", connection)
+            backdate.Parameters.AddWithValue("@id", ids(0))
+            backdate.ExecuteNonQuery()
+            second.RegisterService(_alias)
+            Dim firstTime As New MySqlCommand($"SELECT FirstRegisterTime FROM {table} WHERE ServiceID = @id", connection)
+            firstTime.Parameters.AddWithValue("@id", ids(0))
+            Assert.Equal(New DateTime(2020, 1, 2, 3, 4, 5), firstTime.ExecuteScalar())
+        End Using
         Assert.Equal(ids, RowIds())
         Assert.Equal(ids(0), second.ServiceID)
         Assert.Equal(ids(0).ToString(), UtsRegistry.DataServiceIndex)

@@ -4,6 +4,8 @@ Imports System.Net.NetworkInformation
 
 Namespace Global.System.Management
     Public Class ManagementObjectSearcher
+        Inherits ComponentModel.Component
+
         Private ReadOnly _className As String
 
         ''' <summary>
@@ -64,9 +66,16 @@ Namespace Global.System.Management
 
     Public Class ManagementObjectCollection
         Inherits List(Of ManagementObject)
+        Implements IDisposable
 
         Friend Sub New(objects As IEnumerable(Of ManagementObject))
             MyBase.New(objects)
+        End Sub
+
+        ''' <summary>
+        ''' The objects are read in full when the collection is made, so nothing is held open.
+        ''' </summary>
+        Public Sub Dispose() Implements IDisposable.Dispose
         End Sub
     End Class
 
@@ -74,6 +83,8 @@ Namespace Global.System.Management
     ''' Property names ignore case, as WMI's do.
     ''' </summary>
     Public Class ManagementObject
+        Inherits ComponentModel.Component
+
         Private ReadOnly _properties As New Dictionary(Of String, Object)(StringComparer.OrdinalIgnoreCase)
 
         Default Public Property Item(propertyName As String) As Object
