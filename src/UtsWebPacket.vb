@@ -76,7 +76,7 @@ Public Class UtsWebPacket
     ''' <remarks></remarks>
     Public Function FillPacket(ByVal cmd As Byte) As Byte()
         '协议头($AA)+包序号(1字节)+数据长度(2字节)+校验(1字节)+命令(1字节)
-        Dim result(5) As Byte
+        Dim result(PacketBits.Command) As Byte
         result(PacketBits.Head) = DefaultVersionCode
         result(PacketBits.SerialNumber) = _packetSn
         ' Same 6-byte layout as the two-argument overload with an empty parameter array, with the
@@ -172,8 +172,7 @@ Public Class UtsWebPacket
         End If
 
         ' The stored check byte is included in this pass, so only a result of 0 is accepted.
-        Dim v As Byte = CheckSum.GetPacketCheck(packet)
-        If v <> 0 Then
+        If CheckSum.GetPacketCheck(packet) <> 0 Then
             Throw New Exception(String.Format("Invalid Packet CheckValue!Src:{0}", BitConverter.ToString(packet)))
         End If
 
