@@ -39,14 +39,14 @@ Public Class WinService
     ''' Returns the Description text, or the member name when none is set. The value must be a named
     ''' member, because GetField returns Nothing otherwise.
     ''' </summary>
-    Public Shared Function GetEnumDescription(enumValue As [Enum]) As [String]
-        Dim value As [String] = enumValue.ToString()
-        Dim field As FieldInfo = enumValue.[GetType]().GetField(value)
+    Public Shared Function GetEnumDescription(enumValue As [Enum]) As String
+        Dim value As String = enumValue.ToString()
+        Dim field As FieldInfo = enumValue.GetType().GetField(value)
         Dim objs As DescriptionAttribute() = DirectCast(field.GetCustomAttributes(GetType(DescriptionAttribute), False), DescriptionAttribute())
 
 
         If objs.Length > 0 Then
-            Return objs(0).[Description]
+            Return objs(0).Description
         End If
 
         Return value
@@ -179,7 +179,7 @@ Public Class WinService
         Try
             Using sc As New ServiceController(serviceName)
                 If sc.Status = ServiceControllerStatus.Running OrElse sc.Status = ServiceControllerStatus.StartPending OrElse sc.Status = ServiceControllerStatus.ContinuePending Then
-                    sc.[Stop]()
+                    sc.Stop()
                 End If
             End Using
         Catch ex As Exception
@@ -198,7 +198,7 @@ Public Class WinService
         Try
             Using sc As New ServiceController(serviceName)
                 If sc.Status = ServiceControllerStatus.Running OrElse sc.Status = ServiceControllerStatus.StartPending OrElse sc.Status = ServiceControllerStatus.ContinuePending Then
-                    sc.[Stop]()
+                    sc.Stop()
                     Do While (sc.Status = ServiceControllerStatus.Running) OrElse (sc.Status = ServiceControllerStatus.StopPending)
                         ' Status is cached by the controller until Refresh; without this call the
                         ' loop would never see the change.
