@@ -65,10 +65,10 @@ Public Class ServiceRegister
         Return True
     End Function
 
-    Public Sub RegisterService(Optional AlisaName As String = "")
+    Public Sub RegisterService(Optional aliasName As String = "")
         ' The alias becomes part of the lookup key. It is added to the processor id on each call,
         ' so a second call on the same instance searches for the same CPU id.
-        Dim cpuIdWithAlias As String = _cpuId & "-" & AlisaName
+        Dim cpuIdWithAlias As String = _cpuId & "-" & aliasName
 
         ' The same values serve both insert and update; FirstRegisterTime is added for the insert
         ' alone, so a refresh keeps it.
@@ -93,45 +93,45 @@ Public Class ServiceRegister
         Dim tableName = DataServiceListTable.TableName
         Dim selectColName As String = $"{DataServiceListTable.ColNames.ServiceID}"
         ' Backslashes and single quotes are doubled so the id fits inside the quoted literal.
-        Dim whereColName As String = $"`{DataServiceListTable.ColNames.CPUID}` = '{cpuIdWithAlias.Replace("\", "\\").Replace("'", "''")}'"
+        Dim whereClause As String = $"`{DataServiceListTable.ColNames.CPUID}` = '{cpuIdWithAlias.Replace("\", "\\").Replace("'", "''")}'"
 
         Using dbExecutor = New UTS_Core.Database.DbExecutor(UTS_Core.UTSModule.UtsDb.RemoteDbType, UTS_Core.UTSModule.UtsDb.RemoteConnString)
             dbExecutor.Open()
 
             If _serviceID = -1 Then '没有注册更新service_id,并写入注册表
                 Try
-                    _serviceID = CInt(dbExecutor.ExecuteScalar(dbExecutor.CmdHelper.DbSearch(UTS_Core.UTSModule.UtsDb.RemotePublicDb, selectColName, tableName, whereColName)))
+                    _serviceID = CInt(dbExecutor.ExecuteScalar(dbExecutor.CmdHelper.DbSearch(UTS_Core.UTSModule.UtsDb.RemotePublicDb, selectColName, tableName, whereClause)))
                 Catch ex As Exception
                     Throw New Exception($"Search Service ID Error:{ex.Message}")
                 End Try
                 ' A result of 0 or less means there is no row for this CPU id. The insert branch
                 ' reads the new id back through the CPU id filter, which is still held in
-                ' whereColName.
+                ' whereClause.
                 If _serviceID > 0 Then '已经有注册记录，只要刷新信息就行了
-                    whereColName = $"`{DataServiceListTable.ColNames.ServiceID}` = {_serviceID}"
-                    dbExecutor.ExecuteNonQuery(dbExecutor.CmdHelper.DbUpdate(UTS_Core.UTSModule.UtsDb.RemotePublicDb, tableName, values, whereColName))
+                    whereClause = $"`{DataServiceListTable.ColNames.ServiceID}` = {_serviceID}"
+                    dbExecutor.ExecuteNonQuery(dbExecutor.CmdHelper.DbUpdate(UTS_Core.UTSModule.UtsDb.RemotePublicDb, tableName, values, whereClause))
                 Else '第一次注册 /服务器Id删除
                     values.Add($"{DataServiceListTable.ColNames.FirstRegisterTime}", Now.ToString("yyyy-MM-dd HH:mm:ss"))
                     dbExecutor.ExecuteNonQuery(dbExecutor.CmdHelper.DbInsert(UTS_Core.UTSModule.UtsDb.RemotePublicDb, tableName, values))
-                    _serviceID = CInt(dbExecutor.ExecuteScalar(dbExecutor.CmdHelper.DbSearch(UTS_Core.UTSModule.UtsDb.RemotePublicDb, selectColName, tableName, whereColName)))
+                    _serviceID = CInt(dbExecutor.ExecuteScalar(dbExecutor.CmdHelper.DbSearch(UTS_Core.UTSModule.UtsDb.RemotePublicDb, selectColName, tableName, whereClause)))
                 End If
             Else
                 '用cpuid查询，
-                Dim cpuID As Integer
+                Dim cpuServiceID As Integer
                 Try
-                    cpuID = CInt(dbExecutor.ExecuteScalar(dbExecutor.CmdHelper.DbSearch(UTS_Core.UTSModule.UtsDb.RemotePublicDb, selectColName, tableName, whereColName)))
+                    cpuServiceID = CInt(dbExecutor.ExecuteScalar(dbExecutor.CmdHelper.DbSearch(UTS_Core.UTSModule.UtsDb.RemotePublicDb, selectColName, tableName, whereClause)))
                 Catch ex As Exception
                     Throw New Exception($"Search Service ID Error:{ex.Message}")
                 End Try
 
                 ' If the CPU id row matches the stored id, or there is no row for the CPU id, the
                 ' row is refreshed by stored id. A row under another id stops registration.
-                If _serviceID = cpuID Then '和本地ID相同，刷新信息
-                    whereColName = $"`{DataServiceListTable.ColNames.ServiceID}` = {_serviceID}"
-                    dbExecutor.ExecuteNonQuery(dbExecutor.CmdHelper.DbUpdate(UTS_Core.UTSModule.UtsDb.RemotePublicDb, tableName, values, whereColName))
-                ElseIf cpuID = 0 Then '不在
-                    whereColName = $"`{DataServiceListTable.ColNames.ServiceID}` = {_serviceID}"
-                    dbExecutor.ExecuteNonQuery(dbExecutor.CmdHelper.DbUpdate(UTS_Core.UTSModule.UtsDb.RemotePublicDb, tableName, values, whereColName))
+                If _serviceID = cpuServiceID Then '和本地ID相同，刷新信息
+                    whereClause = $"`{DataServiceListTable.ColNames.ServiceID}` = {_serviceID}"
+                    dbExecutor.ExecuteNonQuery(dbExecutor.CmdHelper.DbUpdate(UTS_Core.UTSModule.UtsDb.RemotePublicDb, tableName, values, whereClause))
+                ElseIf cpuServiceID = 0 Then '不在
+                    whereClause = $"`{DataServiceListTable.ColNames.ServiceID}` = {_serviceID}"
+                    dbExecutor.ExecuteNonQuery(dbExecutor.CmdHelper.DbUpdate(UTS_Core.UTSModule.UtsDb.RemotePublicDb, tableName, values, whereClause))
                 Else
                     Throw New Exception("设备索引异常，请联系管理员解决问题")
                 End If
@@ -145,7 +145,7 @@ Public Class ServiceRegister
     End Sub
 
     Private Sub InitMacAndLocalIP()
-        Using wmic As New ManagementObjectSearcher("select * from win32_NetworkAdapterConfiguration"), Moc As ManagementObjectCollection = wmic.Get()
+        Using searcher As New ManagementObjectSearcher("select * from win32_NetworkAdapterConfiguration"), Moc As ManagementObjectCollection = searcher.Get()
             For Each mo As ManagementObject In Moc
                 Using mo
                     '至此得到的并不是真正的活动连接
@@ -166,7 +166,7 @@ Public Class ServiceRegister
 
     Private Function GetProcessorId() As String
         Dim strCpuid As String = ""
-        Using mc2 As New ManagementObjectSearcher("SELECT * FROM Win32_Processor"), moc As ManagementObjectCollection = mc2.Get()
+        Using searcher As New ManagementObjectSearcher("SELECT * FROM Win32_Processor"), moc As ManagementObjectCollection = searcher.Get()
             For Each mo As ManagementObject In moc
                 Using mo
                     ' Only the first processor is read.
